@@ -98,7 +98,10 @@ Public Class PdrGradationList : Inherits CollectionBase : Implements ICloneable
 #End Region
 
     Public Function Clone() As PdrGradationList
-        Return CType(Me.MemberwiseClone, PdrGradationList)
+        Clone = New PdrGradationList
+        For i As Integer = 0 To Count - 1
+            Clone.Add(Me(i).Clone)
+        Next
     End Function
     Private Function ICloneable_Clone() As Object Implements ICloneable.Clone
         Return Me.Clone()

@@ -558,7 +558,7 @@ Public Class PdrPath
     'グラデーションを末尾に追加します
     Public Function AddGradation(ByVal index As Integer, ByVal gradation As PdrGradationData) As Integer
 
-        If index >= gradations.Count Then
+        If index > gradations.Count Then
             Return 0
         End If
 

@@ -55,9 +55,11 @@ Public Class PdrPathList
 
     Public Function Clone() As PdrPathList
 
-        ' MemberwiseClone copies the reference to the inner list, so the clone holds the same
-        ' paths, and adds or removes through either list affect both.
-        Clone = CType(Me.MemberwiseClone(), PdrPathList)
+        ' The clone has a list of its own, holding clones of the paths.
+        Clone = New PdrPathList
+        For i As Integer = 0 To Count - 1
+            Clone.Add(Me(i).Clone)
+        Next
     End Function
 
     Private Function ICloneable_Clone() As Object Implements ICloneable.Clone

@@ -53,7 +53,10 @@ Public Class PdrAnchorList
     End Sub
 
     Function Clone() As PdrAnchorList
-        Return Me.MemberwiseClone
+        Clone = New PdrAnchorList
+        For i As Integer = 0 To Count - 1
+            Clone.Add(Me(i).Clone)
+        Next
     End Function
 
     Private Function System_ICloneable_Clone() As Object Implements System.ICloneable.Clone
@@ -437,6 +440,7 @@ Public Class PdrDraw
         g = Graphics.FromImage(img)
         g.SmoothingMode = SmoothingMode.AntiAlias
         DrawImage()
+        g.Dispose()
     End Sub
 
     Function GetImage() As Image
@@ -457,6 +461,7 @@ Public Class PdrDraw
         backBrash = New SolidBrush(Drawing.Color.FromArgb(pdr.GetPdrFileHeader.Color_R, pdr.GetPdrFileHeader.Color_G, pdr.GetPdrFileHeader.Color_B))
 
         g.FillRectangle(backBrash, 0, 0, pdr.GetPdrFileHeader.Width, pdr.GetPdrFileHeader.Height)
+        backBrash.Dispose()
 
         For i = 0 To pdr.GetPathCount - 1
             DrawPath(i)
@@ -505,6 +510,7 @@ Public Class PdrDraw
 
             gpath.FillMode = FillMode.Alternate
             g.FillPath(b, gpath)
+            b.Dispose()
         ElseIf basePath.FillMode = 2 Then
             Dim gradStart, gradEnd As PointF
             Dim lgb As Drawing2D.LinearGradientBrush
@@ -523,35 +529,38 @@ Public Class PdrDraw
 
             gpath.FillMode = FillMode.Alternate
             g.FillPath(lgb, gpath)
+            lgb.Dispose()
         ElseIf basePath.FillMode = 3 Then
             Dim gradStart, gradEnd As PointF
             Dim lgb As Drawing2D.LinearGradientBrush
 
             ' This is a diagonal gradient from the start point, running 32768 * GradRatio
-            ' along each axis.
-            gradStart.X = CSng(basePath.GradCenterX / 20 - CSng(16384 * basePath.GradRatioX))
-            gradStart.Y = CSng(basePath.GradCenterY / 20 - CSng(16384 * basePath.GradRatioY))
-            gradEnd.X = gradStart.X + CSng(32768 * basePath.GradRatioX)
-            gradEnd.Y = gradStart.Y + CSng(32768 * basePath.GradRatioY)
+            ' twentieths along each axis.
+            gradStart.X = CSng((basePath.GradCenterX - CSng(16384 * basePath.GradRatioX)) / 20)
+            gradStart.Y = CSng((basePath.GradCenterY - CSng(16384 * basePath.GradRatioY)) / 20)
+            gradEnd.X = gradStart.X + CSng(32768 * basePath.GradRatioX / 20)
+            gradEnd.Y = gradStart.Y + CSng(32768 * basePath.GradRatioY / 20)
             lgb = New LinearGradientBrush(gradStart, gradEnd, PdrClass.RgbToColor(basePath.FillColor), PdrClass.RgbToColor(basePath.GradColor))
             lgb.RotateTransform(basePath.GradAngle)
 
             gpath.FillMode = FillMode.Alternate
             g.FillPath(lgb, gpath)
+            lgb.Dispose()
         ElseIf basePath.FillMode = 4 Then
             Dim gradStart, gradEnd As PointF
             Dim htgb As Drawing2D.HatchBrush
 
             ' A hatch fill uses FillColor as the foreground and GradColor as the background of
             ' the Plaid pattern.
-            gradStart.X = CSng(basePath.GradCenterX / 20 - CSng(16384 * basePath.GradRatioX))
-            gradStart.Y = CSng(basePath.GradCenterY / 20 - CSng(16384 * basePath.GradRatioY))
-            gradEnd.X = gradStart.X + CSng(32768 * basePath.GradRatioX)
-            gradEnd.Y = gradStart.Y + CSng(32768 * basePath.GradRatioY)
+            gradStart.X = CSng((basePath.GradCenterX - CSng(16384 * basePath.GradRatioX)) / 20)
+            gradStart.Y = CSng((basePath.GradCenterY - CSng(16384 * basePath.GradRatioY)) / 20)
+            gradEnd.X = gradStart.X + CSng(32768 * basePath.GradRatioX / 20)
+            gradEnd.Y = gradStart.Y + CSng(32768 * basePath.GradRatioY / 20)
             htgb = New HatchBrush(HatchStyle.Plaid, PdrClass.RgbToColor(basePath.FillColor), PdrClass.RgbToColor(basePath.GradColor))
 
             gpath.FillMode = FillMode.Alternate
             g.FillPath(htgb, gpath)
+            htgb.Dispose()
         End If
 
         ' Open paths are always stroked, whatever LineMode says. Closed paths are stroked only
@@ -563,6 +572,8 @@ Public Class PdrDraw
             linePen.StartCap = LineCap.Round
             linePen.EndCap = LineCap.Round
             g.DrawPath(linePen, gpath)
+            linePen.Dispose()
         End If
+        gpath.Dispose()
     End Sub
 End Class
