@@ -246,7 +246,6 @@ Public Class PdrPath
     Private Function PdrBoolToBool(ByVal bool As String) As Boolean
 
         Const TRUE_TXT As String = "#TRUE#"
-        Const FALSE_TXT As String = "#FALSE#"
 
         ' Any text other than exactly #TRUE#, including an empty field, reads as False.
         If bool = TRUE_TXT Then

@@ -311,7 +311,6 @@ Public Class PdrClass
     ''' </summary>
     Function GetUnusedGroupID() As Integer
         Dim i As Integer
-        Dim startID As Integer = 1
 
         For i = 1 To MAXID
             If Not CheckGroupID(i) Then Return i
@@ -332,7 +331,6 @@ Public Class PdrClass
 
     Function GetUnusedCompoID() As Integer
         Dim i As Integer
-        Dim startID As Integer = 1
 
         For i = 1 To MAXID
             If Not CheckCompoID(i) Then Return i
@@ -547,15 +545,10 @@ Public Class PdrDraw
             g.FillPath(lgb, gpath)
             lgb.Dispose()
         ElseIf basePath.FillMode = 4 Then
-            Dim gradStart, gradEnd As PointF
             Dim htgb As Drawing2D.HatchBrush
 
             ' A hatch fill uses FillColor as the foreground and GradColor as the background of
             ' the Plaid pattern.
-            gradStart.X = CSng((basePath.GradCenterX - CSng(16384 * basePath.GradRatioX)) / 20)
-            gradStart.Y = CSng((basePath.GradCenterY - CSng(16384 * basePath.GradRatioY)) / 20)
-            gradEnd.X = gradStart.X + CSng(32768 * basePath.GradRatioX / 20)
-            gradEnd.Y = gradStart.Y + CSng(32768 * basePath.GradRatioY / 20)
             htgb = New HatchBrush(HatchStyle.Plaid, PdrClass.RgbToColor(basePath.FillColor), PdrClass.RgbToColor(basePath.GradColor))
 
             gpath.FillMode = FillMode.Alternate
