@@ -624,7 +624,7 @@ Public Class PdrPath
 
         ' Width and height are the spans between extremes: anchors (10,20) and (30,5) give x 10, y
         ' 5, width 20, height 15. A single anchor gives a zero-size rectangle.
-        Return ((New Rectangle(minX, minY, maxX - minX, maxY - minY)))
+        Return New Rectangle(minX, minY, maxX - minX, maxY - minY)
     End Function
 
 End Class

@@ -516,9 +516,9 @@ Public Class PdrDraw
             ' This is a horizontal gradient centred on GradCenter, spanning 2 * 16384 *
             ' GradRatioX twentieths. With a ratio of 1 that is 32768 / 20 = 1638.4 px. It is
             ' then rotated by GradAngle.
-            gradStart.X = CSng((basePath.GradCenterX - CSng(16384 * basePath.GradRatioX)) / 20)
+            gradStart.X = (basePath.GradCenterX - 16384 * basePath.GradRatioX) / 20
             gradStart.Y = CSng(basePath.GradCenterY / 20)
-            gradEnd.X = CSng((basePath.GradCenterX + CSng(16384 * basePath.GradRatioX)) / 20)
+            gradEnd.X = (basePath.GradCenterX + 16384 * basePath.GradRatioX) / 20
             gradEnd.Y = CSng(basePath.GradCenterY / 20)
             lgb = New LinearGradientBrush(gradStart, gradEnd, PdrClass.RgbToColor(basePath.FillColor), PdrClass.RgbToColor(basePath.GradColor))
             lgb.RotateTransform(basePath.GradAngle)
@@ -534,10 +534,10 @@ Public Class PdrDraw
 
             ' This is a diagonal gradient from the start point, running 32768 * GradRatio
             ' twentieths along each axis.
-            gradStart.X = CSng((basePath.GradCenterX - CSng(16384 * basePath.GradRatioX)) / 20)
-            gradStart.Y = CSng((basePath.GradCenterY - CSng(16384 * basePath.GradRatioY)) / 20)
-            gradEnd.X = gradStart.X + CSng(32768 * basePath.GradRatioX / 20)
-            gradEnd.Y = gradStart.Y + CSng(32768 * basePath.GradRatioY / 20)
+            gradStart.X = (basePath.GradCenterX - 16384 * basePath.GradRatioX) / 20
+            gradStart.Y = (basePath.GradCenterY - 16384 * basePath.GradRatioY) / 20
+            gradEnd.X = gradStart.X + 32768 * basePath.GradRatioX / 20
+            gradEnd.Y = gradStart.Y + 32768 * basePath.GradRatioY / 20
             lgb = New LinearGradientBrush(gradStart, gradEnd, PdrClass.RgbToColor(basePath.FillColor), PdrClass.RgbToColor(basePath.GradColor))
             lgb.RotateTransform(basePath.GradAngle)
 
