@@ -448,7 +448,7 @@ Public Class PdrDraw
 
     Private Sub DrawImage()
         Dim i As Integer
-        Dim backBrash As Brush
+        Dim backBrush As Brush
 
         ReDim Preserve pathCheck(pdr.GetPathCount - 1)
         For i = 0 To pdr.GetPathCount - 1
@@ -456,10 +456,10 @@ Public Class PdrDraw
         Next
 
         ' Color.FromArgb with three components gives an opaque background.
-        backBrash = New SolidBrush(Drawing.Color.FromArgb(pdr.GetPdrFileHeader.Color_R, pdr.GetPdrFileHeader.Color_G, pdr.GetPdrFileHeader.Color_B))
+        backBrush = New SolidBrush(Drawing.Color.FromArgb(pdr.GetPdrFileHeader.Color_R, pdr.GetPdrFileHeader.Color_G, pdr.GetPdrFileHeader.Color_B))
 
-        g.FillRectangle(backBrash, 0, 0, pdr.GetPdrFileHeader.Width, pdr.GetPdrFileHeader.Height)
-        backBrash.Dispose()
+        g.FillRectangle(backBrush, 0, 0, pdr.GetPdrFileHeader.Width, pdr.GetPdrFileHeader.Height)
+        backBrush.Dispose()
 
         For i = 0 To pdr.GetPathCount - 1
             DrawPath(i)
